@@ -15,6 +15,15 @@ Public Class BhdProgressEvent_Args
     End Sub
 End Class
 
+''' <summary>
+''' The block read from the hpool site: Import fills it from the miningInfo payload by member name.
+''' </summary>
+Public Class CurrentBlock
+    Public Property Height As Long
+    Public Property BestDeadline As Long
+    Public Property Elasped As Long
+End Class
+
 Public Class BhdGraber
     Public Delegate Sub BhdProgressDelegate(sender As Object, e As BhdProgressEvent_Args)
     Public Event BhdProgress As BhdProgressDelegate

@@ -13,6 +13,19 @@ Public Class BurstProgressEvent_Args
     End Sub
 End Class
 
+''' <summary>
+''' A BURST pool speaks the plain pool API, so AsynClient relays every request as it is.
+''' </summary>
+Public Class BurstPool
+    Inherits AsynClient
+
+    Public Sub New(PoolUrl As String)
+        MyBase.New(PoolUrl)
+    End Sub
+
+    Public ReadOnly Property PoolType As POOL_TYPE = POOL_TYPE.BURST_POOL
+End Class
+
 Public Class BhdPool
     Inherits AsynClient
 

@@ -110,3 +110,20 @@ Public Class BURST
         End Set
     End Property
 End Class
+
+''' <summary>
+''' The root of mivoVan.json. Capacity is in GB; ScanWarn and HeartBeatWarn are in seconds.
+''' Language "en" selects English, any other value Chinese.
+''' </summary>
+Public Class Config
+    Public Property MinerName As String = ""
+    Public Property Capacity As Long = 0
+    Public Property Verbose As Boolean = False
+    Public Property ScanWarn As Integer = 600
+    Public Property HeartBeatWarn As Integer = 300
+    Public Property SCKEY As String = ""
+    Public Property Language As String = "zh-CN"
+    Public Property Network As New Network
+    Public Property BHD As New BHD
+    Public Property BURST As New BURST
+End Class

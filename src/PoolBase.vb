@@ -45,3 +45,13 @@ Public MustInherit Class PoolBase
         End Set
     End Property
 End Class
+
+''' <summary>
+''' The dialect a pool speaks: the three BHD kinds that BhdPool tells from its URL, and BURST.
+''' </summary>
+Public Enum POOL_TYPE
+    BHD_HPOOL
+    BHD_HDPOOL
+    BHD_HDPROXY
+    BURST_POOL
+End Enum

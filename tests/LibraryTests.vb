@@ -169,4 +169,61 @@ Public Class LibraryTests
         Dim Items As New List(Of Integer)(Enumerable.Range(1, 20))
         Assert.Equal(Enumerable.Range(1, 20), Items.Randomize().OrderBy(Function(i) i))
     End Sub
+
+    <Fact>
+    Public Sub WebClientKeepsCookiesAndRefererAndWebUtilTurnsAnErrorIntoItsText()
+        Dim Port As Integer
+        Dim Finder As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Finder.Start()
+        Port = CType(Finder.LocalEndpoint, Net.IPEndPoint).Port
+        Finder.Stop()
+        Dim Base As String = String.Format("http://127.0.0.1:{0}/", Port)
+        Dim Seen As New List(Of String)
+        Using Listener As New Net.HttpListener
+            Listener.Prefixes.Add(Base)
+            Listener.Start()
+            Dim Server As New Threading.Thread(Sub()
+                                                   For i As Integer = 1 To 3
+                                                       Dim Context As Net.HttpListenerContext = Listener.GetContext()
+                                                       Seen.Add(String.Format("{0}|{1}|{2}", Context.Request.Url.AbsolutePath, Context.Request.Headers("Cookie"), Context.Request.Headers("Referer")))
+                                                       If i = 1 Then Context.Response.Headers.Add("Set-Cookie", "session=abc; Path=/")
+                                                       If i = 3 Then Context.Response.StatusCode = 500
+                                                       Dim Body As Byte() = Text.Encoding.ASCII.GetBytes(If(i = 3, "oops", "ok"))
+                                                       Context.Response.OutputStream.Write(Body, 0, Body.Length)
+                                                       Context.Response.Close()
+                                                   Next
+                                               End Sub) With {.IsBackground = True}
+            Server.Start()
+
+            Dim Client As New CookieAwareWebClient With {.Timeout = 5000}
+            Assert.Equal("ok", Client.DownloadString(Base & "first"))
+            Assert.Equal("ok", Client.DownloadString(Base & "second"))
+            Dim Failure As Exception = Assert.ThrowsAny(Of Exception)(Function() WebUtil.GET(New Uri(Base & "third"), New Specialized.NameValueCollection))
+            Assert.Equal("oops", Failure.Message)
+            Server.Join(5000)
+        End Using
+        Assert.Equal("/first||", Seen(0))
+        Assert.Equal("/second|session=abc|" & Base & "first", Seen(1))
+    End Sub
+
+    <Fact>
+    Public Sub FindNICsSelectsByNameOrAddressAndGetIP4ReadsIt()
+        Dim Up As Net.NetworkInformation.NetworkInterface = NicUtil.FindNICs("").Values.First
+        Dim Address As Net.NetworkInformation.UnicastIPAddressInformation = Up.GetIPProperties.UnicastAddresses.First(Function(a) a.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork)
+        Assert.Equal(Address.Address.ToString, NicUtil.GetIP4(Up))
+        Assert.Equal({Up.Name}, NicUtil.FindNICs(Up.Name).Keys)
+        Assert.Contains(Up.Name, NicUtil.FindNICs(Address.Address.ToString & ":" & Address.IPv4Mask.ToString).Keys)
+        Assert.Empty(NicUtil.FindNICs(Up.Name & "x"))
+    End Sub
+
+    <Fact>
+    Public Sub CommStateResetDropsTheExchangeButKeepsTheHeight()
+        Dim State As New CommState With {.Height = 9, .ReqData1 = "x", .Retry = 2, .BaseTarget = 4}
+        State.ReqData.Append("x")
+        State.Reset()
+        Assert.Equal(9, State.Height)
+        Assert.Equal("", State.ReqData.ToString & State.ReqData1)
+        Assert.Equal(0, State.Retry + State.BaseTarget)
+        Assert.Equal("mivoVan", State.MinerText)
+    End Sub
 End Class

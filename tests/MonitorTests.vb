@@ -28,19 +28,19 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub ScanMonitorNoticesWhenSubmissionsResumeAndStop()
+    Public Sub ScanMonitorNoticesWhenBurstSubmissionsResumeAndStop()
         MySetting = New Config With {.Verbose = True, .ScanWarn = 3}
         File.Delete(FileLogger.LogFile)
         Dim Monitor As New ScanMonitor(New ServerChan("m1", ""), "m1", "en") With {.ScanWarn = 3}
         Dim State As New CommState
         State.ReqData.Append("POST /burst?requestType=submitNonce&nonce=1 HTTP/1.1")
-        Monitor.BhdServer.OnReceived(New ReceivedEvent_Args(State))
+        Monitor.BurstServer.OnReceived(New ReceivedEvent_Args(State))
         Monitor.Start()
         Threading.Thread.Sleep(7500)
 
         Dim Log As String = File.ReadAllText(FileLogger.LogFile)
-        Assert.Contains("Title: m1: BHD submissions resumed, Message: m1 is submitting BHD deadlines again.", Log)
-        Assert.Contains("Title: m1: BHD submissions stopped, Message: m1 has submitted no BHD deadline for 3 seconds;", Log)
-        Assert.DoesNotContain("BURST submissions", Log)
+        Assert.Contains("Title: m1: BURST submissions resumed, Message: m1 is submitting BURST deadlines again.", Log)
+        Assert.Contains("Title: m1: BURST submissions stopped, Message: m1 has submitted no BURST deadline for 3 seconds;", Log)
+        Assert.DoesNotContain("BHD submissions", Log)
     End Sub
 End Class

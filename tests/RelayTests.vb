@@ -126,14 +126,17 @@ Public Class RelayTests
 
     <Fact>
     Public Sub HdpoolSubmissionIsAnsweredByBhdPoolWithTheScaledDeadline()
-        Using Pool As New TestPool(MiningJson, SubmitJson)
+        ' The base target and target deadline are those of the BHD chain in stubs/Hosts, whose
+        ' pushed mining info this pool also gets when the stand-ins run.
+        Dim HdpoolJson As String = "{""height"":100,""generationSignature"":""ab"",""baseTarget"":18325193796,""targetDeadline"":2592000}"
+        Using Pool As New TestPool(HdpoolJson, SubmitJson)
             Dim Server As New BhdServer
             Dim Port As Integer = FreePort()
             Server.Start("127.0.0.1", Port, New BhdPool("http://hdminer.hdpool.com") With {.Server = "127.0.0.1", .Port = Pool.Port})
 
-            Assert.EndsWith(MiningJson, Miner(Port, GetMiningInfo))
-            Assert.EndsWith("{""result"":""success"",""deadline"":3000,""targetDeadline"":5000,""height"":100,""requestProcessingTime"":0}",
-                            Miner(Port, SubmitNonce).TrimEnd())
+            Assert.EndsWith(HdpoolJson, Miner(Port, GetMiningInfo))
+            Assert.EndsWith("{""result"":""success"",""deadline"":3000,""targetDeadline"":2592000,""height"":100,""requestProcessingTime"":0}",
+                            Miner(Port, SubmitNonce.Replace("deadline=1200000", "deadline=" & 18325193796L * 3000 + 5)).TrimEnd())
             Assert.Single(Pool.Requests)
         End Using
     End Sub

@@ -14,7 +14,8 @@ Public Class BurstProgressEvent_Args
 End Class
 
 ''' <summary>
-''' A BURST pool speaks the plain pool API, so AsynClient relays every request as it is.
+''' A BURST pool speaks the plain pool API, so AsynClient sends it the plain requests that the servers
+''' translate, unchanged.
 ''' </summary>
 Public Class BurstPool
     Inherits AsynClient

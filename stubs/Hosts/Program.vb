@@ -178,7 +178,8 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' The hdpool web socket: the upgrade, then one JSON command per text frame.
+    ''' The hdpool web socket: the upgrade, then one JSON command per text frame, until either side ends
+    ''' the session.
     ''' </summary>
     Private Sub ServeHdpool(Stream As Stream, Head As String)
         Dim Key As String = Header(Head, "Sec-WebSocket-Key")
@@ -202,7 +203,7 @@ Module Program
                 Dim Payload As Byte() = ReadFrame(Stream, Opcode)
                 If Payload Is Nothing OrElse Opcode = 8 Then Exit Do
                 If Opcode = 9 Then WriteFrame(Stream, 10, Payload)
-                If Opcode = 1 Then Command(Stream, JObject.Parse(Encoding.UTF8.GetString(Payload)))
+                If Opcode = 1 AndAlso Not Command(Stream, JObject.Parse(Encoding.UTF8.GetString(Payload))) Then Exit Do
             Loop
         Finally
             SyncLock Sessions
@@ -212,12 +213,22 @@ Module Program
         End Try
     End Sub
 
-    Private Sub Command(Stream As Stream, Cmd As JObject)
+    ''' <summary>
+    ''' Answers one command; False when the session is ended, as a heartbeat without an account key
+    ''' ends it: the refusal, then a close frame (1008).
+    ''' </summary>
+    Private Function Command(Stream As Stream, Cmd As JObject) As Boolean
         Dim Para As JObject = If(TryCast(Cmd("para"), JObject), New JObject)
         Select Case CStr(Cmd("cmd"))
             Case "mining_info"
                 Send(Stream, "mining_info", Bhd.MiningInfo())
             Case "poolmgr.heartbeat"
+                If CStr(Para("account_key")) = "" Then
+                    Console.WriteLine("[hdpool] heartbeat from {0} without an account key: session closed", Para("miner_name"))
+                    Send(Stream, "poolmgr.heartbeat", "{""code"":1,""msg"":""account_key missing""}")
+                    WriteFrame(Stream, 8, {3, 240})
+                    Return False
+                End If
                 Console.WriteLine("[hdpool] heartbeat from {0}, {1} GB", Para("miner_name"), Para("capacity"))
                 Send(Stream, "poolmgr.heartbeat", "{""code"":0}")
             Case "poolmgr.submit_nonce"
@@ -230,7 +241,8 @@ Module Program
             Case Else
                 Send(Stream, "error", "{""code"":1,""msg"":""unknown command""}")
         End Select
-    End Sub
+        Return True
+    End Function
 
     Private Sub PushMiningInfo(sender As Object, e As EventArgs)
         SyncLock Sessions

@@ -38,10 +38,9 @@ Public Class NicUtil
                             Debug.Print("IP address: {0}", uniCast.Address)
                             ' The IPv4 form of a subnet mask can be displayed as dotted quad form (a 32-bit notation like "255.255.0.0"). 
                             Debug.Print("Subnet mask: {0}", uniCast.IPv4Mask)
-                            ' An interface with two IPv4 addresses reaches Add twice under the
-                            ' same name, and Dictionary.Add throws ArgumentException on the
-                            ' repeated key.
-                            NICS.Add(network.Name, network)
+                            ' An interface with two IPv4 addresses comes here twice under the
+                            ' same name and is kept once.
+                            NICS(network.Name) = network
                         End If
                     Next
                 End If

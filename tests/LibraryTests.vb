@@ -214,6 +214,8 @@ Public Class LibraryTests
         Assert.Equal({Up.Name}, NicUtil.FindNICs(Up.Name).Keys)
         Assert.Contains(Up.Name, NicUtil.FindNICs(Address.Address.ToString & ":" & Address.IPv4Mask.ToString).Keys)
         Assert.Empty(NicUtil.FindNICs(Up.Name & "x"))
+        ' stubs/start gives mivo0 two IPv4 addresses.
+        Assert.Equal({"mivo0"}, NicUtil.FindNICs("mivo0").Keys)
     End Sub
 
     <Fact>

@@ -13,7 +13,7 @@ Public Class DLacceptedEvent_Args
     Public Sub New(Raw As String)
         Dim Obj As Jayrock.Json.JsonObject = Jayrock.Json.Conversion.JsonConvert.Import(Raw)
 
-        If Obj("result").ToString = "success" Then
+        If Obj("result") IsNot Nothing AndAlso Obj("result").ToString = "success" Then
             m_Success = True
             m_Deadline = Obj("deadline").ToString
             If Obj("height") IsNot Nothing Then

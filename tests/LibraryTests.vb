@@ -94,6 +94,9 @@ Public Class LibraryTests
         Dim Refused As New DLacceptedEvent_Args("{""result"":""failure""}")
         Assert.False(Refused.Success)
         Assert.Equal("failure", Refused.Comment)
+        Dim Coded As New DLacceptedEvent_Args("{""errorCode"":""1005"",""errorDescription"":""late""}")
+        Assert.False(Coded.Success)
+        Assert.Equal("late", Coded.Comment)
     End Sub
 
     <Fact>

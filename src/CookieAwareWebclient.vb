@@ -42,7 +42,7 @@ Public Class CookieAwareWebClient
 
             ' The pattern is anchored at the start, so it matches at most once per string. If the
             ' text does not begin with name=value, Name stays Nothing when the cookie is built.
-            For Each FoundCookie As Match In Regex.Matches(Cookie, "^(?<NAME>[\w\.]+)=(?<VALUE>[\w/\.\%\*]*);?")
+            For Each FoundCookie As Match In Regex.Matches(Cookie, "^(?<NAME>[\w\.]+)=(?<VALUE>[^;,\s]*);?")
                 Name = FoundCookie.Groups("NAME").Value
                 Value = FoundCookie.Groups("VALUE").Value
             Next

@@ -207,6 +207,12 @@ Public Class LibraryTests
         End Using
         Assert.Equal("/first||", Seen(0))
         Assert.Equal("/second|session=abc|" & Base & "first", Seen(1))
+
+        Using Proxy As New TestPool("", "ok")
+            Dim Given As New CookieAwareWebClient("token=a-b+c==; path=/") With {.Timeout = 5000, .Proxy = New Net.WebProxy("127.0.0.1", Proxy.Port)}
+            Assert.Equal("ok", Given.DownloadString("http://bonuscloud.io/"))
+            Assert.Contains("Cookie: token=a-b+c==" & vbCrLf, Proxy.Requests.Single)
+        End Using
     End Sub
 
     <Fact>

@@ -218,7 +218,7 @@ Public Class BhdPool
 
     ''' <summary>
     ''' Runs as a fire-and-forget Async Sub. It loops until the socket leaves the Open state or an
-    ''' exception occurs.
+    ''' exception occurs; either way the socket is dropped and a reconnect scheduled.
     ''' </summary>
     Private Async Sub StartHDPool()
         Dim TS As New CancellationTokenSource
@@ -234,12 +234,16 @@ Public Class BhdPool
                 SendCmd(Cmd, Token)
                 FirstInit = False
             End If
+            Dim Message As New IO.MemoryStream
             While client.State = WebSocketState.Open
-                ' Each receive reads at most 10240 bytes.
+                ' Each receive reads at most 10240 bytes; a message is gathered up to its end.
                 Dim bBuf(10239) As Byte
                 Dim Result As WebSocketReceiveResult = Await client.ReceiveAsync(New ArraySegment(Of Byte)(bBuf), Token)
                 If Result.MessageType = WebSocketMessageType.Text Then
-                    Dim RspData As String = Encoding.UTF8.GetString(bBuf, 0, Result.Count)
+                    Message.Write(bBuf, 0, Result.Count)
+                    If Not Result.EndOfMessage Then Continue While
+                    Dim RspData As String = Encoding.UTF8.GetString(Message.ToArray)
+                    Message.SetLength(0)
                     If MySetting.Verbose Then
                         SyncLock Logger
                             FileLogger.Write("BhdPool::StartHDPool", RspData)
@@ -268,6 +272,7 @@ Public Class BhdPool
 
                 End If
             End While
+            Throw New WebSocketException(String.Format("The pool closed the web socket: {0} {1}", client.CloseStatus, client.CloseStatusDescription))
         Catch ex As Exception
             TS.Cancel()
             client.Abort()

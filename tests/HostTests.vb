@@ -26,19 +26,33 @@ Public Class HostTests
     <Fact>
     Public Sub HdpoolSessionRaisesMiningInfoAndHeartbeats()
         MySetting = New Config With {.MinerName = "host-test"}
+        MySetting.BHD.BhdAccountKey = "host-test-key"
         Dim Pool As New BhdPool("http://hdminer.hdpool.com:8124")
         Dim Block As MiningInfo = Nothing
         Dim BlockSeen As New ManualResetEventSlim
         Dim HeartbeatSeen As New ManualResetEventSlim
+        Dim Refusals As Integer
         AddHandler Pool.NewBlock, Sub(sender, e)
                                       Block = e
                                       BlockSeen.Set()
                                   End Sub
-        AddHandler Pool.WebSocketReceived, Sub(sender, e) If e.Contains("poolmgr.heartbeat") Then HeartbeatSeen.Set()
+        AddHandler Pool.WebSocketReceived, Sub(sender, e)
+                                               If e.Contains("""code"":0") Then HeartbeatSeen.Set()
+                                               If e.Contains("account_key missing") Then Interlocked.Increment(Refusals)
+                                           End Sub
         Assert.True(BlockSeen.Wait(10000))
         Assert.True(Block.height >= 200000)
         Assert.Equal(64, Block.generationSignature.Length)
         Assert.True(HeartbeatSeen.Wait(10000))
+
+        ' Without the key the pool refuses the heartbeat and closes the session; the pool connects
+        ' again and is refused again.
+        MySetting.BHD.BhdAccountKey = ""
+        For i As Integer = 1 To 40
+            If Refusals >= 2 Then Exit For
+            Thread.Sleep(500)
+        Next
+        Assert.True(Refusals >= 2)
     End Sub
 
     <Fact>

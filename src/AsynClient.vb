@@ -158,6 +158,7 @@ Public Class AsynClient
             StartSend(CommState)
 
         Catch ex As Exception
+            CommState.Pool.Close()
 
             If (CommState.Retry > 3) Then
                 SyncLock mivoVan.Logger
@@ -241,13 +242,14 @@ Public Class AsynClient
 
 
             Else
-                ' Zero bytes means the pool closed before a matching reply arrived. Throwing only
-                ' logs the partial text. Receive errors are never retried.
+                ' Zero bytes means the pool closed before a matching reply arrived. Throwing logs
+                ' the partial text and closes the pool socket. Receive errors are never retried.
                 Throw New Exception("Funny, why no Json? " + CommState.RspData.ToString)
 
             End If
 
         Catch ex As Exception
+            CommState.Pool.Close()
 
             SyncLock mivoVan.Logger
                 FileLogger.Write("AsynClient::ReceiveCallback", ex)
@@ -283,7 +285,6 @@ Public Class AsynClient
 
             ' Begin sending the data to the remote device.
             Dim client As Socket = CommState.Pool
-            CommState.Retry = 0
 
             client.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, _
                 New AsyncCallback(AddressOf SendCallback), CommState)

@@ -135,7 +135,7 @@ Public Class Translator
             ' 有合法JSON数据
             Sb.AppendLine("HTTP/1.1 200 OK")
             Sb.AppendLine(String.Format("Server: mivoVan/{0}", My.Application.Info.Version.ToString))
-            Sb.AppendLine(String.Format("Date: {0:r}", Now))
+            Sb.AppendLine(String.Format("Date: {0:r}", Now.ToUniversalTime))
             Sb.AppendLine(String.Format("Content-Length: {0}", Match.Groups("RSP").ToString.Length))
             Sb.AppendLine("Content-Type: application/json")
             Sb.AppendLine("Connection: close")
@@ -177,7 +177,7 @@ Public Class Translator
             For Each Pair In Query.Split("&"c)
                 Dim Arr As String()
                 Arr = Pair.Split("="c)
-                Parameters.Add(Arr(0).ToLower, Arr(1))
+                Parameters(Arr(0).ToLower) = If(Arr.Length > 1, Arr(1), "")
             Next
         End If
         Return Parameters
@@ -302,7 +302,7 @@ Public Class WebUtil
         Try
             RspBytes = Client.DownloadData(Uri)
             Return RspBytes
-        Catch ex As Net.WebException
+        Catch ex As Net.WebException When ex.Response IsNot Nothing
             Using sr = New StreamReader(ex.Response.GetResponseStream)
                 Dim respText = sr.ReadToEnd()
                 Throw New Exception(respText)
@@ -333,7 +333,7 @@ Public Class WebUtil
             BytesRet = Client.DownloadData(Uri)
 
             Response = Text.Encoding.UTF8.GetString(BytesRet)
-        Catch ex As Net.WebException
+        Catch ex As Net.WebException When ex.Response IsNot Nothing
             Using sr = New StreamReader(ex.Response.GetResponseStream)
                 Dim respText = sr.ReadToEnd()
                 Throw New Exception(respText)

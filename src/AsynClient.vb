@@ -217,7 +217,6 @@ Public Class AsynClient
 
         Try
             Dim client As Socket = CommState.Pool
-            Dim miner As Socket = CommState.Miner
             Dim RspText As String
 
             ' Read data from the remote device.
@@ -259,7 +258,6 @@ Public Class AsynClient
     End Sub
 
     Private Sub DataReceived(ByVal CommState As CommState)
-        Dim miner As Socket = CommState.Miner
         Dim client As Socket = CommState.Pool
         Dim RspData As String = CommState.RspData.ToString
 
@@ -309,10 +307,9 @@ Public Class AsynClient
         Try
 
             Dim client As Socket = CommState.Pool
-            Dim miner As Socket = CommState.Miner
 
             ' Complete sending the data to the remote device.
-            Dim bytesSent As Integer = client.EndSend(ar)
+            client.EndSend(ar)
 
             If mivoVan.MySetting.Verbose = True Then
                 SyncLock mivoVan.Logger

@@ -105,7 +105,6 @@ Public Class Translator
     Public Shared Function getMiningInfo(AccountKey As String, MinerName As String, Capacity As Long, Server As String) As String
         Dim Sb As New StringBuilder
 
-        Sb = New StringBuilder
         Sb.AppendLine(String.Format("POST http://{0}/burst?requestType=getMiningInfo HTTP/1.1", Server))
         Sb.AppendLine(String.Format("Host: {0}", Server))
         Sb.AppendLine("Accept: */*")
@@ -187,18 +186,16 @@ End Class
 
 Public Class Utility
     Public Shared Function CapacityText(Capacity As Double, Unit As String) As String
-        Dim RawCapacity As Double = Capacity
-
-        If RawCapacity < 1024 Then
-            If RawCapacity < 10 Then
-                Return String.Format("{0} {1}", Math.Round(RawCapacity, 2), Unit)
-            ElseIf RawCapacity < 100 Then
-                Return String.Format("{0} {1}", Math.Round(RawCapacity, 1), Unit)
+        If Capacity < 1024 Then
+            If Capacity < 10 Then
+                Return String.Format("{0} {1}", Math.Round(Capacity, 2), Unit)
+            ElseIf Capacity < 100 Then
+                Return String.Format("{0} {1}", Math.Round(Capacity, 1), Unit)
             Else
-                Return String.Format("{0} {1}", Math.Round(RawCapacity, 0), Unit)
+                Return String.Format("{0} {1}", Math.Round(Capacity, 0), Unit)
             End If
         Else
-            Return CapacityText(RawCapacity / 1024, CStr(IIf(Unit = "G", "T", "P")))
+            Return CapacityText(Capacity / 1024, CStr(IIf(Unit = "G", "T", "P")))
         End If
     End Function
 
@@ -232,15 +229,15 @@ Public Class Utility
         Return Sb.ToString
     End Function
 
-    Public Shared Function IsBhdNonce(QuerySTring As String, RefBhdHeight As Integer) As Boolean
+    Public Shared Function IsBhdNonce(QueryString As String, RefBhdHeight As Integer) As Boolean
         Dim Regex As New Regex("height=(?<HEIGHT>\d+)", RegexOptions.IgnoreCase)
-        Dim Match As Match = Regex.Match(QuerySTring)
+        Dim Match As Match = Regex.Match(QueryString)
         Dim BhdHeight As Integer
 
         If Match.Success Then
             BhdHeight = CInt(Match.Groups("HEIGHT").ToString)
         End If
-        Return CBool(IIf(Math.Abs(RefBhdHeight - BhdHeight) <= 100, True, False))
+        Return Math.Abs(RefBhdHeight - BhdHeight) <= 100
     End Function
 
     Public Shared Function IsWIN7() As Boolean
@@ -283,11 +280,8 @@ Public Class WebUtil
     End Function
 
     Public Shared Function [GET](Uri As Uri, Headers As Specialized.NameValueCollection) As Byte()
-        Dim Referer As New List(Of String)
         Dim Client As CookieAwareWebClient
         Dim RspBytes As Byte()
-
-        Dim Response As String = ""
 
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
@@ -315,9 +309,7 @@ Public Class WebUtil
     End Function
 
     Public Shared Function POST(Uri As Uri, Headers As Specialized.NameValueCollection, Data As Specialized.NameValueCollection) As String
-        Dim PostData As Specialized.NameValueCollection
         Dim Client As CookieAwareWebClient
-        Dim PostTime As Integer = 0
         Dim BytesRet As Byte()
         Dim Response As String = ""
 
@@ -327,8 +319,7 @@ Public Class WebUtil
             Client.Headers.Add(HeaderKey, Headers(HeaderKey))
         Next
         Try
-            PostData = Data
-            Client.QueryString = PostData
+            Client.QueryString = Data
 
             BytesRet = Client.DownloadData(Uri)
 

@@ -59,8 +59,6 @@ Public Class frmFindNIC
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
-        Dim Basedir As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim NICRegex As New Regex("(?<NICNAME>NicName(\s+?|\s?):.+?,)")
         ' NIC is set only here, so it stays Nothing unless OK is clicked.
         m_NIC = Me.NICs(Me.cbxNIC.Text)
     End Sub

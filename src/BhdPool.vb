@@ -173,7 +173,7 @@ Public Class BhdPool
     End Sub
 
     Public Overrides Sub StartClient(CommState As CommState)
-        Dim ReqData1 As String = CommState.ReqData1.ToString
+        Dim ReqData1 As String = CommState.ReqData1
         Dim TS As New CancellationTokenSource
         Dim Token As CancellationToken = TS.Token
 
@@ -223,7 +223,6 @@ Public Class BhdPool
     Private Async Sub StartHDPool()
         Dim TS As New CancellationTokenSource
         Dim Token As CancellationToken = TS.Token
-        Dim MiningInfoX As New MiningInfo
         Try
             client = New ClientWebSocket
             client.ConnectAsync(New Uri("wss://hdminer.hdpool.com"), Token).Wait()
@@ -252,8 +251,8 @@ Public Class BhdPool
 
                     ' The greedy match keeps the text from the first "{" to the last "}" and drops
                     ' anything around it.
-                    Dim Matches As Regex = New Regex("(?<RSP>{.+})")
-                    Dim m As Match = Matches.Match(RspData)
+                    Dim rg As New Regex("(?<RSP>{.+})")
+                    Dim m As Match = rg.Match(RspData)
                     If m.Success Then
                         RspData = m.Groups("RSP").ToString
                         OnWebSocketReceived(RspData)
@@ -263,8 +262,7 @@ Public Class BhdPool
                             Case "poolmgr.heartbeat"
 
                             Case "poolmgr.mining_info", "mining_info"
-                                MiningInfoX = MiningInfo.Parse(JsonRSP("para").ToString)
-                                OnNewBlock(MiningInfoX)
+                                OnNewBlock(MiningInfo.Parse(JsonRSP("para").ToString))
                             Case Else
                                 Debug.Print(Cmd)
                         End Select

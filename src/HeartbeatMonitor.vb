@@ -114,11 +114,10 @@ Public Class HeartbeatMonitor
         End If
     End Sub
 
-    Private Sub PoolReceived(ByVal sender As Object, ByVal e As ReceivedEvent_Args) Handles BhdPool.Received
+    Private Sub BhdPoolReceived(ByVal sender As Object, ByVal e As ReceivedEvent_Args) Handles BhdPool.Received
         Dim CommState As CommState = e.CommState
         Dim RspData As String = CommState.RspData.ToString
-        Dim minerInfo As New MiningInfo
-        Dim ph As Jayrock.Json.JsonObject
+        Dim JsonObj As Jayrock.Json.JsonObject
 
 
         ' The greedy pattern takes everything from the first "{" to the last "}", dropping any
@@ -127,9 +126,9 @@ Public Class HeartbeatMonitor
         Dim oMatch As System.Text.RegularExpressions.Match = oReg.Match(RspData)
 
         If oMatch.Success Then
-            ph = CType(Jayrock.Json.Conversion.JsonConvert.Import(oMatch.Groups("JSON").ToString), Jayrock.Json.JsonObject)
+            JsonObj = Jayrock.Json.Conversion.JsonConvert.Import(oMatch.Groups("JSON").ToString)
             ' Only responses that carry generationSignature count as a pool heartbeat.
-            If ph("generationSignature") IsNot Nothing Then
+            If JsonObj("generationSignature") IsNot Nothing Then
                 BhdHeartBeat = Now
                 OnHeartBeat(BhdPool.PoolType)
             End If
@@ -145,7 +144,7 @@ Public Class HeartbeatMonitor
         Dim oMatch As System.Text.RegularExpressions.Match = oReg.Match(RspData)
 
         If oMatch.Success Then
-            JsonObj = CType(Jayrock.Json.Conversion.JsonConvert.Import(oMatch.Groups("JSON").ToString), Jayrock.Json.JsonObject)
+            JsonObj = Jayrock.Json.Conversion.JsonConvert.Import(oMatch.Groups("JSON").ToString)
             If JsonObj("generationSignature") IsNot Nothing Then
                 BurstHeartBeat = Now
                 OnHeartBeat(BurstPool.PoolType)

@@ -8,7 +8,7 @@ Partial Friend Class MyApplication
     ''' needs the bundled libraries.
     ''' </summary>
     Private WithEvents Domain As AppDomain = AppDomain.CurrentDomain
-    Private Function DomainCheck(sender As Object, e As ResolveEventArgs) As [Reflection].Assembly Handles Domain.AssemblyResolve
+    Private Function Domain_AssemblyResolve(sender As Object, e As ResolveEventArgs) As [Reflection].Assembly Handles Domain.AssemblyResolve
         If e.Name.Contains("Jayrock.Json") Then Return System.Reflection.Assembly.Load(My.Resources.Jayrock_Json)
         ' Keep this after the Jayrock.Json test, because Contains("Jayrock") matches that name
         ' too.
